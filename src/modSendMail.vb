@@ -27,7 +27,7 @@ Module modSendMail
     Public glbInterval As Long
     Private glbUndelivered As String
     Public Function GetAppPath() As String
-        Return System.AppDomain.CurrentDomain.BaseDirectory + ""
+        Return System.AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c) + "\"
     End Function
     Public Function IsValidEmailFormat(ByVal s As String) As Boolean
         Try

@@ -54,7 +54,7 @@ Public Class rennoZa
                 ' Due time 0 runs the first check at once, then repeats every glbInterval seconds
                 ' (300 gives 300000 ms). Callbacks run on pool threads, so a slow send can overlap
                 ' the next tick.
-                Timer1 = New System.Threading.Timer(AddressOf Timer1_Tick, 0, 0, 1000 * glbInterval)
+                Timer1 = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf Timer1_Tick), 0, 0, 1000 * glbInterval)
             Catch ex As Exception
 
             End Try
