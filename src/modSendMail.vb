@@ -317,7 +317,7 @@ Module modSendMail
             Dim m As New MailMessage
             m.To.Add(New MailAddress(dt("emFrom")))
             Dim sSenderAddress As String
-            If glbSystemMail <> "" Then sSenderAddress = glbSystemMail Else sSenderAddress = "postmaster@" + dt("emFrom").ToString.Split("@")(1)
+            If glbSystemMail <> "" Then sSenderAddress = glbSystemMail Else sSenderAddress = "postmaster@" + m.To(0).Host
             m.From = New MailAddress(sSenderAddress)
             m.Subject = "Unzustellbare Mail"
             Dim sBody As String = "MAILVERSAND FEHLERBERICHT" & vbCrLf & vbCrLf & "Ihre Mail " & dt("emID") & vbCrLf
