@@ -165,7 +165,7 @@ Module modSendMail
     End Function
     Function GetMailserver(ByVal dom As String)
         Try
-            If dom.Contains("@") Then dom = dom.Substring(dom.IndexOf("@") + 1)
+            If dom.Contains("@") Then dom = New MailAddress(dom).Host
             Dim mxl As String() = DnsMx.GetMXRecords(dom)
             If mxl.Length > 0 Then Return mxl(0)
             Return ""
