@@ -36,21 +36,19 @@ Module modDatenbank
     Function getTableOwner(ByVal table As String) As String
         'Schema (Besitzer) der Tabelle auf dem Datenbankserver
         If IsFileDatabase() Then Return ""
-        Try
-            Dim cmd As New OleDbCommand("SELECT table_schema FROM information_schema.tables WHERE lower(table_name)=lower(?)", dbConn)
-            cmd.Parameters.AddWithValue("?", table)
-            Return cmd.ExecuteScalar & ""
-        Catch ex As Exception
-            Return ""
-        End Try
+        Return QueryText("SELECT table_schema FROM information_schema.tables WHERE lower(table_name)=lower(?)", table)
     End Function
 
     Function GetOption(ByVal name As String) As String
-        'Programmoption aus der Tabelle Optionen; "" ohne Option oder Datenbank
-        If dbConn Is Nothing Then Return ""
+        'Programmoption aus der Tabelle Optionen
+        Return QueryText("SELECT Wert FROM Optionen WHERE Name=?", name)
+    End Function
+
+    Function QueryText(ByVal sql As String, ByVal value As String) As String
+        'erster Wert der Abfrage als Text; "" ohne Wert oder Datenbank
         Try
-            Dim cmd As New OleDbCommand("SELECT Wert FROM Optionen WHERE Name=?", dbConn)
-            cmd.Parameters.AddWithValue("?", name)
+            Dim cmd As New OleDbCommand(sql, dbConn)
+            cmd.Parameters.AddWithValue("?", value)
             Return cmd.ExecuteScalar & ""
         Catch ex As Exception
             Return ""

@@ -42,7 +42,7 @@ Public Class ServiceTests
 
     <Fact>
     Sub SendDirectReachesEachDomainsBestMx()
-        Prepare("SendDirect=1")
+        Prepare()
         Run("bash " & Path.Combine(Here, "mxnet.sh") & " up " & Folder)
         Try
             WriteConfig(Folder, "Interval=0", "SendDirect=1",
