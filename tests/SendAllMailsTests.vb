@@ -3,10 +3,6 @@ Public Class SendAllMailsTests
     ReadOnly Id As String = Guid.NewGuid.ToString("N")
     ReadOnly Subject As String = "Test " & Id
 
-    Function Row(ByVal column As String, ByVal emID As String) As Object
-        Return Sql("SELECT " & column & " FROM EMailsToSend WHERE emID=?", emID)
-    End Function
-
     <Fact>
     Sub DueMailIsDeliveredWithRecipientsPictureAndAttachment()
         Prepare()

@@ -24,7 +24,7 @@ Public Class ServiceTests
         Assert.True(WaitFor(Function() LogText(Folder).Contains("config not found")))
         Assert.True(StopService(Folder))
         Assert.Empty(Mails("Subject: " & Subject))
-        Assert.IsType(Of DBNull)(Sql("SELECT SendeDatum FROM EMailsToSend WHERE emID='unsent'"))
+        Assert.IsType(Of DBNull)(Row("SendeDatum", "unsent"))
     End Sub
 
     <Fact>
@@ -56,8 +56,8 @@ Public Class ServiceTests
         End Try
         Assert.Contains("X-RcptTo: ann@a.test", Assert.Single(Mails("Subject: " & Subject, Folder & "/a/new")))
         Assert.Contains("X-RcptTo: bob@b.test", Assert.Single(Mails("Subject: " & Subject, Folder & "/b/new")))
-        Assert.Equal("""Ann"" <ann@a.test>;bob@b.test;", Sql("SELECT DeliveredTo FROM EMailsToSend WHERE emID='direct'"))
-        Assert.Equal(1, Sql("SELECT ec FROM EMailsToSend WHERE emID='direct'"))
-        Assert.Contains("SendMailDirect(cy@c.test): Mx Server  not found.", Sql("SELECT LetzterFehler FROM EMailsToSend WHERE emID='direct'"))
+        Assert.Equal("""Ann"" <ann@a.test>;bob@b.test;", Row("DeliveredTo", "direct"))
+        Assert.Equal(1, Row("ec", "direct"))
+        Assert.Contains("SendMailDirect(cy@c.test): Mx Server  not found.", Row("LetzterFehler", "direct"))
     End Sub
 End Class

@@ -22,6 +22,11 @@ Module TestSupport
         End Using
     End Function
 
+    ''' <summary>The column of the mail emID in EMailsToSend.</summary>
+    Function Row(ByVal column As String, ByVal emID As String) As Object
+        Return Sql("SELECT " & column & " FROM EMailsToSend WHERE emID=?", emID)
+    End Function
+
     ''' <summary>frMailSvc.config as shipped, with the given "Key=Value" settings in place of its own.</summary>
     Sub WriteConfig(ByVal folder As String, ParamArray settings() As String)
         Dim lines = File.ReadAllLines(Path.Combine(Here, "shipped", "frMailSvc.config")).ToList
