@@ -79,19 +79,23 @@ Module TestSupport
         p.WaitForExit()
     End Sub
 
-    ''' <summary>Starts the built service under mono-service in the folder (in a network namespace if given).</summary>
+    ''' <summary>Starts the built service under mono-service in the folder (in a network namespace if given);
+    ''' it has written its lock file by the time it logs "start".</summary>
     Sub StartService(ByVal folder As String, Optional ByVal netns As String = "")
         For Each f In {"rennoZa.exe", "DnsClient.dll", "System.Buffers.dll"}
             File.Copy(Path.Combine(Here, f), Path.Combine(folder, f))
         Next
         Dim cmd = "MONO_IOMAP=all mono-service -l:" & folder & "/lock -d:" & folder & " " & folder & "/rennoZa.exe"
         Run(If(netns = "", cmd, "ip netns exec " & netns & " env " & cmd))
-        Assert.True(WaitFor(Function() File.Exists(folder & "/lock") AndAlso File.ReadAllText(folder & "/lock") <> ""))
+        Assert.True(WaitFor(Function() LogText(folder).Contains(": start")))
     End Sub
 
-    ''' <summary>SIGTERM to the pid in the lock file; true once the service has logged "stop".</summary>
+    ''' <summary>SIGTERM to the pid in the lock file until the service has logged "stop": mono-service
+    ''' only takes the signal once OnStart has returned, which with Interval=0 is after the sending.</summary>
     Function StopService(ByVal folder As String) As Boolean
-        Run("kill -TERM $(cat " & folder & "/lock)")
-        Return WaitFor(Function() LogText(folder).Contains(": stop"))
+        Return WaitFor(Function()
+                           Run("kill -TERM $(cat " & folder & "/lock)")
+                           Return LogText(folder).Contains(": stop")
+                       End Function)
     End Function
 End Module
