@@ -103,8 +103,8 @@ Module modSendMail
                             emPrioritaet & "," &
                             tTN(emCC) & "," &
                             tTN(emBCC) & "," &
-                            tTN(emFrom) & ",'" &
-                            SendeDatumGeplant & "',2," &
+                            tTN(emFrom) & "," &
+                            toSQLDate(SendeDatumGeplant) & ",2," &
                             tTN(Code) & "," &
                             tTN(Name) & "," &
                             tTN(AdressenName) & "," &
@@ -144,11 +144,12 @@ Module modSendMail
         Try
             Dim sip As IPHostEntry = Dns.GetHostEntry(smtpServeraddress)
             Dim IPep As New IPEndPoint(sip.AddressList(0), port)
-            Dim Mailsocket As New Socket(IPep.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+            Using Mailsocket As New Socket(IPep.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
-            Mailsocket.Connect(IPep)
-            If (Not CheckResponse(Mailsocket, 220)) Then Return False
-            Return True
+                Mailsocket.Connect(IPep)
+                If (Not CheckResponse(Mailsocket, 220)) Then Return False
+                Return True
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -234,13 +235,10 @@ Module modSendMail
             LogError("SendMailSplit: kein Datenbankzugriff")
             Return False
         End Try
-        Dim sTo As String = "," & m.To.ToString
-        Dim sCC As String = "," & m.CC.ToString
-        Dim sBC As String = "," & m.Bcc.ToString
-        sTo = sTo.Replace(",", ",TO:")
-        sCC = sCC.Replace(",", ",CC:")
-        sBC = sBC.Replace(",", ",BCC:")
-        Dim sMail() As String = (sTo + sCC + sBC).Split(",")
+        Dim sTo = m.To.Select(Function(a) "TO:" & a.ToString)
+        Dim sCC = m.CC.Select(Function(a) "CC:" & a.ToString)
+        Dim sBC = m.Bcc.Select(Function(a) "BCC:" & a.ToString)
+        Dim sMail() As String = sTo.Concat(sCC).Concat(sBC).ToArray()
 
         Do
             m.To.Clear()
@@ -253,7 +251,7 @@ Module modSendMail
                 If sv <> "" Then
                     sm = sv.Split(":")(0)
                     mn = sv.Split(":")(1)
-                    If Not sDeliveredTo.Contains(mn + ";") Then
+                    If Not sDeliveredTo.Split(";"c).Any(Function(d) Trim(d) = mn) Then
                         If sm = "TO" Then
                             Try
                                 m.To.Add(New MailAddress(mn))
@@ -332,6 +330,7 @@ Module modSendMail
             m.Body = sBody
             SendMail(m, glbServer, glbPort, glbUseSSL, glbUsername, glbPWD)
         Catch ex As Exception
+            Log("SendNDR: " & ex.Message)
         End Try
     End Sub
     Function RemoveInvalidAddress(ByRef m As MailMessage, msg As String) As Boolean
@@ -394,11 +393,11 @@ Module modSendMail
                 SMTPServer.Host = MailServer
                 SMTPServer.Port = MailPort
                 SMTPServer.Timeout = 300000
+                SMTPServer.EnableSsl = EnableSSL
                 If AuthPassword IsNot Nothing And AuthUsername IsNot Nothing Then
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                     Dim credential As New NetworkCredential(AuthUsername, AuthPassword)
                     SMTPServer.Credentials = credential
-                    SMTPServer.EnableSsl = EnableSSL
                 Else
                     SMTPServer.UseDefaultCredentials = True
                 End If
@@ -470,14 +469,14 @@ Module modSendMail
         Try
             Dim SmtpClient As New SmtpClient
             SmtpClient.DeliveryMethod = SmtpDeliveryMethod.Network
-            Dim s As String = m.Bcc.ToString + ", " + m.CC.ToString + ", " + m.To.ToString
-            Dim sMail() As String = s.Split(",")
+            Dim s As String
+            Dim sMail() As String = m.Bcc.Concat(m.CC).Concat(m.To).Select(Function(a) a.ToString).ToArray()
             m.CC.Clear()
             m.Bcc.Clear()
             For Each s In sMail
                 m.To.Clear()
                 s = Trim(s)
-                If s <> "" And Not DeliveredTo.Contains(s + ";") Then
+                If s <> "" And Not DeliveredTo.Split(";"c).Any(Function(d) Trim(d) = s) Then
                     m.To.Add(New MailAddress(s))
                     mx = GetMailserver(s)
                     If mx <> "" Then
@@ -539,6 +538,8 @@ Module modSendMail
                 lr.ContentId = "image" & id
                 rv.Add(lr, Nothing)
                 id += 1
+            Else
+                Exit While
             End If
         End While
         Dim html As AlternateView = AlternateView.CreateAlternateViewFromString(sHTML, Nothing, "text/html")
@@ -794,6 +795,8 @@ Module modSendMail
             ll = GetPrivateProfileString(s, es, ds, r, Len(r), p)
             If ll > 0 Then
                 glbEmailpfad = r.Substring(0, ll)
+            Else
+                glbEmailpfad = ""
             End If
             If glbEmailpfad = "" Then glbEmailpfad = GetOption("EMailpfad")
             Return True
@@ -832,7 +835,7 @@ Module modSendMail
         End If
 
         ' Path to store mails
-        glbEmailpfad = GetOption("EMailpfad")
+        If glbEmailpfad = "" Then glbEmailpfad = GetOption("EMailpfad")
         If glbEmailpfad = "" Then glbEmailpfad = GetOption("Vorlagenpfad")
         If glbEmailpfad = "" Then glbEmailpfad = GetAppPath.Substring(0, GetAppPath.LastIndexOf("\"))
         If glbEmailpfad <> "" And Not glbEmailpfad.EndsWith("\") Then
@@ -920,10 +923,12 @@ Module modSendMail
                 Else
                     If glbSaveToEML Then
                         Dim s As String = glbEmailpfad & reader("emID") & ".eml"
+                        nm.Dispose()
                         nm = CreateMailMessageFromDatabase(reader)
                         SaveMail(nm, s)
                     End If
                 End If
+                If nm IsNot Nothing Then nm.Dispose()
             Else
                 If glbLasterror = "" Then LogError("Mail " & reader("emID") & " konnte nicht erzeugt werden.")
                 ec = 1
@@ -952,6 +957,7 @@ Module modSendMail
 
             End Try
         End While
+        reader.Close()
         fInProgress = False
     End Sub
     Public Sub WriteToFile(ByVal Inhalt As String, Optional ByVal pth As String = "")

@@ -1,4 +1,4 @@
-Imports System.ServiceProcess
+﻿Imports System.ServiceProcess
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Public Class rennoZa
@@ -40,10 +40,10 @@ Public Class rennoZa
 
         Log("Load Config")
         If Not LoadConfig() Then
-            ' Returns without creating a timer, so nothing is ever sent.
+            ' Throws, so the start fails and nothing is ever sent.
             Log("config not found")
             Me.Dispose()
-            Return
+            Throw New InvalidOperationException("config not found")
         End If
 
         If glbInterval > 0 Then

@@ -94,6 +94,10 @@ Namespace Global.System.Data.OleDb
             Return Odbc.Read()
         End Function
 
+        Public Sub Close()
+            Odbc.Close()
+        End Sub
+
         Default Public ReadOnly Property Item(ByVal name As String) As Object
             Get
                 Return Odbc(name)

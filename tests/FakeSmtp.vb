@@ -3,11 +3,13 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' An SMTP server for what README's server can't show: it offers AUTH LOGIN and keeps the login it gets,
-''' refuses each recipient whose address starts with "refused", and keeps the text of each mail.
+''' offers STARTTLS but refuses it once asked, refuses each recipient whose address starts with "refused",
+''' and keeps the text of each mail.
 ''' </summary>
 Public Class FakeSmtp
     Public ReadOnly Port As Integer
     Public Login As String = ""
+    Public StartTls As Boolean
     Public ReadOnly Mails As New List(Of String)
     ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
 
@@ -36,7 +38,10 @@ Public Class FakeSmtp
         While line IsNot Nothing
             Dim command = line.ToUpper
             If command.StartsWith("EHLO") Then
-                writer.WriteLine("250-fake" & vbCrLf & "250 AUTH LOGIN")
+                writer.WriteLine("250-fake" & vbCrLf & "250-STARTTLS" & vbCrLf & "250 AUTH LOGIN")
+            ElseIf command = "STARTTLS" Then
+                StartTls = True
+                writer.WriteLine("454 TLS not available")
             ElseIf command = "AUTH LOGIN" Then
                 writer.WriteLine("334 VXNlcm5hbWU6")
                 Dim user = Decode(reader.ReadLine())

@@ -12,10 +12,13 @@ Public Class SendAllMailsTests
         InsertMailIntoDatabase("a@example.test; ""Bob Bee"" <b@example.test>", Subject, "plain",
                                "<p>Hi</p><img src=""data:image/png;base64,iVBORw0KGgo=""/>", """Al Ice"" <al@example.test>",
                                emAttachments:="x_name.txt", emCC:="c@example.test", emBCC:="d@example.test", emID:="due")
-        InsertMailIntoDatabase("a@example.test", Subject, "later", "", "al@example.test", SendeDatumGeplant:=Now.AddHours(1), emID:="later")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        InsertMailIntoDatabase("a@example.test", Subject, "later", "", "al@example.test", SendeDatumGeplant:=#1/2/2100 10:00#, emID:="later")
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         InsertMailIntoDatabase("a@example.test", Subject, "held", "", "al@example.test", Freigabe:=0, emID:="held")
+        InsertMailIntoDatabase("a@example.test", "Quoted " & Subject, "plain", "<img src='data:image/png;base64,iVBORw0KGgo='>", "al@example.test", emID:="quoted")
 
-        SendAllMails()
+        Assert.True(Task.Run(AddressOf SendAllMails).Wait(60000))
 
         Dim mail = Assert.Single(Mails("Subject: " & Subject))
         Assert.Contains("From: ""Al Ice"" <al@example.test>", mail)
@@ -26,6 +29,8 @@ Public Class SendAllMailsTests
         Assert.Contains("filename=name.txt", mail)
         Assert.Equal(0, Row("Status", "due"))
         Assert.IsType(Of Date)(Row("SendeDatum", "due"))
+        Assert.Equal(#1/2/2100 10:00#, Row("SendeDatumGeplant", "later"))
+        Assert.Equal(0, Row("Status", "quoted"))
         For Each emID In {"later", "held"}
             Assert.Equal(2, Row("Status", emID))
             Assert.IsType(Of DBNull)(Row("SendeDatum", emID))
@@ -90,7 +95,7 @@ Public Class SendAllMailsTests
     Sub SplitRecipientsSendsBatchesAndSkipsTheDelivered()
         Prepare("SplitRecipients=2")
         InsertMailIntoDatabase("s1@example.test; s2@example.test; s3@example.test", Subject, "body", "", "al@example.test",
-                               emCC:="s4@example.test", emBCC:="s5@example.test", emID:="split")
+                               emCC:="s4@example.test", emBCC:="""Doe, Jo"" <s5@example.test>", emID:="split")
         Sql("UPDATE EMailsToSend SET DeliveredTo='s1@example.test;' WHERE emID='split'")
 
         SendAllMails()
@@ -99,21 +104,24 @@ Public Class SendAllMailsTests
         Assert.Equal(2, rcpts.Count)
         Assert.Contains("X-RcptTo: s2@example.test, s3@example.test", rcpts)
         Assert.Contains("X-RcptTo: s4@example.test, s5@example.test", rcpts)
-        For Each s In {"s1", "s2", "s3", "s4", "s5"}
-            Assert.Contains(s & "@example.test;", Row("DeliveredTo", "split"))
-        Next
+        Assert.Equal("s1@example.test;s2@example.test;s3@example.test;s4@example.test;""Doe, Jo"" <s5@example.test>;", Row("DeliveredTo", "split"))
         Assert.Equal(0, Row("Status", "split"))
     End Sub
 
     <Fact>
-    Sub SaveToEmlKeepsTheSentMail()
-        Prepare("SaveToEML=1")
+    Sub SaveToEmlKeepsTheSentMailInTheConfigsElseTheOptionsFolder()
         Dim folder = NewFolder()
-        Sql("INSERT INTO Optionen(Name, Wert) VALUES ('EMailpfad', ?)", folder)
+        Dim optionFolder = NewFolder()
+        Prepare("SaveToEML=1", "EMailpfad=" & folder)
+        Sql("INSERT INTO Optionen(Name, Wert) VALUES ('EMailpfad', ?)", optionFolder)
         InsertMailIntoDatabase("a@example.test", Subject, "body", "", "al@example.test", emID:="saved")
 
         SendAllMails()
 
         Assert.Contains("Subject: " & Subject, File.ReadAllText(Path.Combine(folder, "saved.eml")))
+        WriteConfig(Here, "SaveToEML=1")
+        InsertMailIntoDatabase("a@example.test", Subject, "body", "", "al@example.test", emID:="option")
+        SendAllMails()
+        Assert.True(File.Exists(Path.Combine(optionFolder, "option.eml")))
     End Sub
 End Class

@@ -17,12 +17,13 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Sub WithoutConfigLogsAndSendsNothing()
+    Sub WithoutConfigLogsAndFailsToStart()
         Prepare()
         InsertMailIntoDatabase("a@example.test", Subject, "body", "", "al@example.test", emID:="unsent")
         StartService(Folder)
         Assert.True(WaitFor(Function() LogText(Folder).Contains("config not found")))
-        Assert.True(StopService(Folder))
+        ' mono-service removes its lock file when the start fails
+        Assert.True(WaitFor(Function() Not File.Exists(Folder & "/lock")))
         Assert.Empty(Mails("Subject: " & Subject))
         Assert.IsType(Of DBNull)(Row("SendeDatum", "unsent"))
     End Sub
@@ -38,6 +39,13 @@ Public Class ServiceTests
         Assert.True(WaitFor(Function() server.Mails.Any(Function(m) m.Contains("Subject: " & Subject))))
         Assert.Equal("user:secret", server.Login)
         Assert.True(StopService(Folder))
+        Assert.False(server.StartTls)
+
+        Prepare("Port=" & server.Port, "UseSSL=1")
+        InsertMailIntoDatabase("a@example.test", Subject & " tls", "body", "", "al@example.test", emID:="tls")
+        SendAllMails()
+        Assert.True(server.StartTls)
+        Assert.Equal(1, Row("ec", "tls"))
     End Sub
 
     <Fact>
@@ -47,7 +55,7 @@ Public Class ServiceTests
         Try
             WriteConfig(Folder, "Interval=0", "SendDirect=1",
                         "Datenconnect=Provider=MSDASQL;Driver={PostgreSQL Unicode};Servername=/var/run/postgresql;Database=frmail;UID=frmail")
-            InsertMailIntoDatabase("""Ann"" <ann@a.test>; bob@b.test", Subject, "body", "", "al@example.test", emBCC:="cy@c.test", emID:="direct")
+            InsertMailIntoDatabase("""Ann, A"" <ann@a.test>; bob@b.test", Subject, "body", "", "al@example.test", emBCC:="cy@c.test", emID:="direct")
             StartService(Folder, "frmx")
             Assert.True(WaitFor(Function() Mails("Subject: " & Subject, Folder & "/b/new").Length = 1))
             Assert.True(StopService(Folder))
@@ -56,7 +64,7 @@ Public Class ServiceTests
         End Try
         Assert.Contains("X-RcptTo: ann@a.test", Assert.Single(Mails("Subject: " & Subject, Folder & "/a/new")))
         Assert.Contains("X-RcptTo: bob@b.test", Assert.Single(Mails("Subject: " & Subject, Folder & "/b/new")))
-        Assert.Equal("""Ann"" <ann@a.test>;bob@b.test;", Row("DeliveredTo", "direct"))
+        Assert.Equal("""Ann, A"" <ann@a.test>;bob@b.test;", Row("DeliveredTo", "direct"))
         Assert.Equal(1, Row("ec", "direct"))
         Assert.Contains("SendMailDirect(cy@c.test): Mx Server  not found.", Row("LetzterFehler", "direct"))
     End Sub
