@@ -1,4 +1,4 @@
-''' <summary>Delivery through SendAllMails, as the service's timer calls it (J2, J4, J5, J7).</summary>
+''' <summary>Delivery through SendAllMails, as the service's timer calls it.</summary>
 Public Class SendAllMailsTests
     ReadOnly Id As String = Guid.NewGuid.ToString("N")
     ReadOnly Subject As String = "Test " & Id

@@ -1,4 +1,4 @@
-''' <summary>The built service started by mono-service, as a user starts it (J1, J3, J6).</summary>
+''' <summary>The built service started by mono-service, as a user starts it.</summary>
 Public Class ServiceTests
     ReadOnly Subject As String = "Test " & Guid.NewGuid.ToString("N")
     ReadOnly Folder As String = NewFolder()

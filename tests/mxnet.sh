@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# The J6 test's network: namespace frmx with dnsmasq on 127.0.0.1 for the MX and host records of the
+# The direct-sending test's network: namespace frmx with dnsmasq on 127.0.0.1 for the MX and host records of the
 # domains a.test and b.test (c.test has none), and an SMTP server on port 25 of each MX host.
 # A veth pair inside it lets DnsClient take the namespace's resolv.conf; dnsmasq answers the worse MX of
 # a.test first, so the order is the client's.
