@@ -110,10 +110,10 @@ Module modSendMail
                             tTN(AdressenName) & "," &
                             Freigabe & ")"
 
-        Dim SQLdel As New System.Data.OleDb.OleDbCommand
-        SQLdel.CommandText = query
-        SQLdel.Connection = dbConn
-        SQLdel.ExecuteNonQuery()
+        Dim SQLins As New System.Data.OleDb.OleDbCommand
+        SQLins.CommandText = query
+        SQLins.Connection = dbConn
+        SQLins.ExecuteNonQuery()
     End Sub
 
     Function CheckResponse(ByVal s As Socket, ByVal expectedCode As Integer)
@@ -176,10 +176,10 @@ Module modSendMail
     End Function
 
     Sub SendTest()
-        Dim dummy As String = InputBox("strato pwd:")
+        Dim pwd As String = InputBox("strato pwd:")
         Dim smtpClient As New SmtpClient()
         Dim mailObj As New MailMessage()
-        smtpClient.Credentials = New System.Net.NetworkCredential("postmaster@mailtest.example", dummy)
+        smtpClient.Credentials = New System.Net.NetworkCredential("postmaster@mailtest.example", pwd)
         smtpClient.Port = 587
         smtpClient.Timeout = 30000
         smtpClient.EnableSsl = True
@@ -228,9 +228,9 @@ Module modSendMail
         Dim sDeliveredTo As String = ""
         Try
             Dim sql As String = "SELECT DeliveredTo FROM " & tbl & " WHERE emID=?"
-            Dim sqlByte As New Data.OleDb.OleDbCommand(sql, dbConn)
-            sqlByte.Parameters.AddWithValue("?", emID)
-            sDeliveredTo = sqlByte.ExecuteScalar & ""
+            Dim sqlSel As New Data.OleDb.OleDbCommand(sql, dbConn)
+            sqlSel.Parameters.AddWithValue("?", emID)
+            sDeliveredTo = sqlSel.ExecuteScalar & ""
         Catch ex As Exception
             LogError("SendMailSplit: kein Datenbankzugriff")
             Return False
@@ -458,9 +458,9 @@ Module modSendMail
         Dim mx, DeliveredTo As String
         Try
             Dim sql As String = "SELECT DeliveredTo FROM " & tbl & " WHERE emID=?"
-            Dim sqlByte As New Data.OleDb.OleDbCommand(sql, dbConn)
-            sqlByte.Parameters.AddWithValue("?", emID)
-            DeliveredTo = sqlByte.ExecuteScalar & ""
+            Dim sqlSel As New Data.OleDb.OleDbCommand(sql, dbConn)
+            sqlSel.Parameters.AddWithValue("?", emID)
+            DeliveredTo = sqlSel.ExecuteScalar & ""
         Catch ex As Exception
             LogError("SendMailDirect: kein Datenbankzugriff")
             Return False
