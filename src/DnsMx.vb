@@ -1,5 +1,4 @@
 Imports DnsClient
-Imports DnsClient.Protocol
 
 Public Class DnsMx
     ''' <summary>
@@ -7,8 +6,6 @@ Public Class DnsMx
     ''' Asks the system's name servers.
     ''' </summary>
     Public Shared Function GetMXRecords(ByVal domain As String) As String()
-        Dim lookup As New LookupClient()
-        Dim result As IDnsQueryResponse = lookup.Query(domain, QueryType.MX)
-        Return result.Answers.MxRecords().OrderBy(Function(mx) mx.Preference).Select(Function(mx) mx.Exchange.Value.TrimEnd("."c)).ToArray()
+        Return New LookupClient().Query(domain, QueryType.MX).Answers.MxRecords().OrderBy(Function(mx) mx.Preference).Select(Function(mx) mx.Exchange.Value.TrimEnd("."c)).ToArray()
     End Function
 End Class
